@@ -193,12 +193,9 @@ namespace CtlTplCS
 
             if (File.Exists(this.fileName))
             {
-                // A new Bitmap is loaded from the file without raising ImageChanging or
-                // ImageChanged and without recalculating the scroll range.
-                image = new Bitmap(this.fileName);
-                needRedraw = true;
-
-                Invalidate();
+                // The new Bitmap goes through the Image property, which raises ImageChanging and
+                // ImageChanged and recalculates the scroll range.
+                Image = new Bitmap(this.fileName);
             }
         }
         #endregion
@@ -433,7 +430,7 @@ namespace CtlTplCS
                 // One ratio slot per child, filled in the order of Controls; the replay branch
                 // walks the same order, so adding or removing children in between misaligns the
                 // slots.
-                cRatios = new Rectangle[Controls.Count];
+                cRatios = new RectangleF[Controls.Count];
 
                 foreach (Control c in Controls)
                 {
@@ -447,10 +444,8 @@ namespace CtlTplCS
                     w = (float)c.Width / (float)imageRect.Width;
                     h = (float)c.Height / (float)imageRect.Height;
 
-                    // The ratios are fractions, but converting them to int for a Rectangle
-                    // truncates them toward zero, so each stored value is the whole-number part
-                    // only.
-                    cRatios[i] = new Rectangle((int)l, (int)t, (int)w, (int)h);
+                    // The ratios are fractions, so they are kept in a RectangleF.
+                    cRatios[i] = new RectangleF(l, t, w, h);
 
                     i++;
                 }
@@ -483,6 +478,9 @@ namespace CtlTplCS
                         c.Invalidate();
                         i++;
                     }
+                    // Each record is applied once, so a child added later is not matched to an
+                    // old slot.
+                    NeedScale = false;
                 }
             }
             InScale = false;
@@ -634,6 +632,7 @@ namespace CtlTplCS
             if (needRedraw)
             {
                 FullPaint();
+                ScaleControls();
 
                 if (CanvasRedrawn != null)
                 {
@@ -1001,7 +1000,7 @@ namespace CtlTplCS
 
         private Rectangle imageRect;
 
-        Rectangle[] cRatios;
+        RectangleF[] cRatios;
         #endregion
         #endregion
     }

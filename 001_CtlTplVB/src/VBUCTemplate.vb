@@ -189,6 +189,11 @@ Partial Public Class VBUCTemplate
     Private m_Scaling As Double = 1.0
     Private Painting As Boolean = False
 
+    ' The child controls' places and sizes as fractions of m_ImageRect, recorded before a zoom.
+    Private mRatios As RectangleF()
+    Private mNeedScale As Boolean = False
+    Private mInScale As Boolean = False
+
     <Browsable(False)> _
     Public ReadOnly Property ImageBounds() As Rectangle
         Get
@@ -269,6 +274,7 @@ Partial Public Class VBUCTemplate
 
             e = New OControlEventArgs(tmp, value, False)
             AutoScrollPosition = scroll
+            RaiseEvent ImageChanged(Me, e)
 
         End Set
     End Property
@@ -463,6 +469,51 @@ Partial Public Class VBUCTemplate
         mLastScale = value
     End Sub
 
+    ''' <summary>
+    ''' With Record, each child control's place and size is stored as fractions of m_ImageRect;
+    ''' without it, a pending record is applied once to the current m_ImageRect.
+    ''' </summary>
+    Protected Sub ScaleControls(Optional ByVal Record As Boolean = False)
+        Dim i As Integer = 0
+        Dim l, t, w, h As Single
+
+        ' This stops re-entry when SetBounds on a child raises layout events that come back here.
+        If mInScale Then Return
+        mInScale = True
+
+        If Record Then
+            ' One slot per child, in the order of Controls, which the replay walks again.
+            mRatios = New RectangleF(Controls.Count - 1) {}
+            For Each c As Control In Controls
+                ' The scroll values turn the child's on-screen position into one on the canvas.
+                l = CSng(c.Left + HorizontalScroll.Value - m_ImageRect.Left) / m_ImageRect.Width
+                t = CSng(c.Top + VerticalScroll.Value - m_ImageRect.Top) / m_ImageRect.Height
+                w = CSng(c.Width) / m_ImageRect.Width
+                h = CSng(c.Height) / m_ImageRect.Height
+                mRatios(i) = New RectangleF(l, t, w, h)
+                i += 1
+            Next
+            mNeedScale = True
+        ElseIf mNeedScale Then
+            For Each c As Control In Controls
+                l = m_ImageRect.Left + m_ImageRect.Width * mRatios(i).Left - HorizontalScroll.Value
+                t = m_ImageRect.Top + m_ImageRect.Height * mRatios(i).Top - VerticalScroll.Value
+                w = m_ImageRect.Width * mRatios(i).Width
+                h = m_ImageRect.Height * mRatios(i).Height
+
+                c.SuspendLayout()
+                c.SetBounds(CType(l, Integer), CType(t, Integer), CType(w, Integer), CType(h, Integer))
+                c.ResumeLayout()
+                c.Invalidate()
+                i += 1
+            Next
+            ' Each record is applied once, so a child added later is not matched to an old slot.
+            mNeedScale = False
+        End If
+
+        mInScale = False
+    End Sub
+
 
     Private Sub Control_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.DoubleClick
     End Sub
@@ -514,6 +565,36 @@ Partial Public Class VBUCTemplate
         InternalPaint(Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Rebuilds mPaintPic: the image scaled by m_Scaling and centred on a canvas at least the
+    ''' client size, filled with BackColor. With no image, a white page of the client's size
+    ''' becomes the image.
+    ''' </summary>
+    Protected Sub FullPaint()
+        Dim w, h, canvasW, canvasH As Integer
+
+        If m_Image Is Nothing Then
+            m_Image = New Bitmap(ClientRectangle.Width, ClientRectangle.Height, Imaging.PixelFormat.Format32bppArgb)
+            Using g As Graphics = Graphics.FromImage(m_Image)
+                g.Clear(Color.White)
+            End Using
+        End If
+
+        w = CType(m_Image.Width * m_Scaling, Integer)
+        h = CType(m_Image.Height * m_Scaling, Integer)
+        canvasW = Math.Max(w, ClientRectangle.Width)
+        canvasH = Math.Max(h, ClientRectangle.Height)
+
+        mPaintPic = New Bitmap(canvasW, canvasH, Imaging.PixelFormat.Format32bppArgb)
+        ' m_ImageRect is only set here, so ImageBounds and ScaleControls see the last full paint.
+        m_ImageRect = New Rectangle(canvasW \ 2 - w \ 2, canvasH \ 2 - h \ 2, w, h)
+
+        Using g As Graphics = Graphics.FromImage(mPaintPic), backBrush As New SolidBrush(BackColor)
+            g.FillRectangle(backBrush, 0, 0, canvasW, canvasH)
+            g.DrawImage(m_Image, m_ImageRect)
+        End Using
+    End Sub
+
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         ' This skips a nested paint while one is running, for example if a CanvasRedrawn handler
         ' forces a repaint.
@@ -539,6 +620,7 @@ Partial Public Class VBUCTemplate
         ' scale or size must set it.
         If (mNeedRedraw) Then
             FullPaint()
+            ScaleControls()
             RaiseEvent CanvasRedrawn(Me, New OControlEventArgs(False))
             mNeedRedraw = False
         End If

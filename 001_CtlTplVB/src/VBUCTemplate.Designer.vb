@@ -9,6 +9,7 @@ Partial Class VBUCTemplate
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing AndAlso mPaintPic IsNot Nothing Then mPaintPic.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -585,6 +585,7 @@ Partial Public Class VBUCTemplate
         canvasW = Math.Max(w, ClientRectangle.Width)
         canvasH = Math.Max(h, ClientRectangle.Height)
 
+        If mPaintPic IsNot Nothing Then mPaintPic.Dispose()
         mPaintPic = New Bitmap(canvasW, canvasH, Imaging.PixelFormat.Format32bppArgb)
         ' m_ImageRect is only set here, so ImageBounds and ScaleControls see the last full paint.
         m_ImageRect = New Rectangle(canvasW \ 2 - w \ 2, canvasH \ 2 - h \ 2, w, h)

@@ -150,17 +150,24 @@ Public Class VBUCTemplateTests
 
     <Fact>
     Public Sub CanvasIsRebuiltOnlyWhenNeeded()
+        Dim canvas As FieldInfo = GetType(VBUCTemplate).GetField("mPaintPic", BindingFlags.NonPublic Or BindingFlags.Instance)
         control.RefreshPreview()
+        Dim replaced As Image = CType(canvas.GetValue(control), Image)
         control.RefreshPreview()
         Assert.Single(raised)
 
         control.RefreshPreview(True)
         Assert.Equal(2, raised.Count)
+        Assert.Throws(Of ArgumentException)(Function() replaced.Width)
 
         form.Show()
         raised.Clear()
         control.Refresh()
         Assert.Equal({"CanvasRedrawn"}, raised)
+
+        Dim last As Image = CType(canvas.GetValue(control), Image)
+        form.Dispose()
+        Assert.Throws(Of ArgumentException)(Function() last.Width)
     End Sub
 
     <Fact>

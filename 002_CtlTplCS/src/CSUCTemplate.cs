@@ -577,7 +577,8 @@ namespace CtlTplCS
 
             rc = new Rectangle(0, 0, i, j);
 
-            // A new canvas bitmap replaces paintPic on each full paint.
+            // A new canvas bitmap replaces paintPic on each full paint; the old one is disposed.
+            if (paintPic != null) paintPic.Dispose();
             paintPic = new Bitmap(i, j, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
             buildG = Graphics.FromImage(paintPic);
             buildG.FillRectangle(backBrush, rc);
@@ -938,6 +939,7 @@ namespace CtlTplCS
             {
                 components.Dispose();
             }
+            if (disposing && (paintPic != null)) paintPic.Dispose();
             base.Dispose(disposing);
         }
         #endregion

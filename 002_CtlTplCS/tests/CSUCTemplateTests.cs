@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
+using System.Reflection;
 using System.Windows.Forms;
 using CtlTplCS;
 using Xunit;
@@ -175,17 +176,24 @@ public class CSUCTemplateTests : IDisposable
     [Fact]
     public void CanvasIsRebuiltOnlyWhenNeeded()
     {
+        var canvas = typeof(CSUCTemplate).GetField("paintPic", BindingFlags.NonPublic | BindingFlags.Instance);
         control.RefreshPreview();
+        var replaced = (Image)canvas.GetValue(control);
         control.RefreshPreview();
         Assert.Single(raised);
 
         control.RefreshPreview(true);
         Assert.Equal(2, raised.Count);
+        Assert.Throws<ArgumentException>(() => replaced.Width);
 
         form.Show();
         raised.Clear();
         control.Refresh();
         Assert.Equal(new[] { "CanvasRedrawn" }, raised);
+
+        var last = (Image)canvas.GetValue(control);
+        form.Dispose();
+        Assert.Throws<ArgumentException>(() => last.Width);
     }
 
     [Fact]

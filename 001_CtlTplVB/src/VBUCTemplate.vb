@@ -493,7 +493,9 @@ Partial Public Class VBUCTemplate
                 mRatios(i) = New RectangleF(l, t, w, h)
                 i += 1
             Next
-            mNeedScale = True
+            ' Before the first full paint m_ImageRect is empty and the ratios are not fractions, so
+            ' the children stay where they are.
+            mNeedScale = m_ImageRect.Width > 0 AndAlso m_ImageRect.Height > 0
         ElseIf mNeedScale Then
             For Each c As Control In Controls
                 l = m_ImageRect.Left + m_ImageRect.Width * mRatios(i).Left - HorizontalScroll.Value

@@ -99,6 +99,15 @@ Public Class VBUCTemplateTests
         button.Location = New Point(10, 10)
         control.RefreshPreview(True)
         Assert.Equal(New Point(10, 10), button.Location)
+
+        ' A zoom before the first paint has no image rectangle to record against.
+        Using unpainted As New VBUCTemplate()
+            Dim child As New Button With {.Bounds = New Rectangle(100, 80, 40, 20)}
+            unpainted.Controls.Add(child)
+            unpainted.Scaling = 2
+            unpainted.RefreshPreview()
+            Assert.Equal(New Rectangle(100, 80, 40, 20), child.Bounds)
+        End Using
     End Sub
 
     <Fact>

@@ -450,7 +450,9 @@ namespace CtlTplCS
                     i++;
                 }
                 // Marks that ratios exist, so the replay branch does not index a null cRatios.
-                NeedScale = true;
+                // Before the first full paint imageRect is empty and the ratios are not fractions,
+                // so the children stay where they are.
+                NeedScale = imageRect.Width > 0 && imageRect.Height > 0;
             }
             else
             {

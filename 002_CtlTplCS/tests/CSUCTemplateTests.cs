@@ -121,6 +121,16 @@ public class CSUCTemplateTests : IDisposable
         button.Location = new Point(10, 10);
         control.RefreshPreview(true);
         Assert.Equal(new Point(10, 10), button.Location);
+
+        // A zoom before the first paint has no image rectangle to record against.
+        using (var unpainted = new CSUCTemplate())
+        {
+            var child = new Button { Bounds = new Rectangle(100, 80, 40, 20) };
+            unpainted.Controls.Add(child);
+            unpainted.Scaling = 2;
+            unpainted.RefreshPreview();
+            Assert.Equal(new Rectangle(100, 80, 40, 20), child.Bounds);
+        }
     }
 
     [Fact]

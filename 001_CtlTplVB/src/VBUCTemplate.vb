@@ -256,9 +256,9 @@ Partial Public Class VBUCTemplate
             ' The previous image is not disposed here. Handlers get both the old and the new
             ' image.
             Dim tmp As Image = m_Image
-            ' This offset is read before the change and reapplied after CalculateDimensions has
-            ' reset the scroll range.
-            Dim scroll As Point = AutoScrollOffset
+            ' The scroll position is read before the change and reapplied after CalculateDimensions
+            ' has reset the scroll range. It reads negative and is set positive.
+            Dim scroll As Point = AutoScrollPosition
 
             e = New OControlEventArgs(tmp, value, True)
             RaiseEvent ImageChanging(Me, e)
@@ -273,7 +273,7 @@ Partial Public Class VBUCTemplate
             Invalidate()
 
             e = New OControlEventArgs(tmp, value, False)
-            AutoScrollPosition = scroll
+            AutoScrollPosition = New Point(-scroll.X, -scroll.Y)
             RaiseEvent ImageChanged(Me, e)
 
         End Set

@@ -140,8 +140,9 @@ namespace CtlTplCS
             {
                 Image yOld = image;
                 // The scroll position is captured before the image changes and restored after the
-                // recalculation, which resets the scroll range.
-                Point scrl = this.AutoScrollOffset;
+                // recalculation, which resets the scroll range. It reads negative and is set
+                // positive.
+                Point scrl = this.AutoScrollPosition;
 
                 // The Changing event gets the old and new image and may cancel; the Changed event
                 // afterwards is built as not cancellable.
@@ -156,7 +157,7 @@ namespace CtlTplCS
                 Invalidate();
 
                 sc = new OControlEventArgs(yOld, value, false);
-                this.AutoScrollPosition = scrl;
+                this.AutoScrollPosition = new Point(-scrl.X, -scrl.Y);
                 if (ImageChanged != null) ImageChanged(this, sc);
 
             }

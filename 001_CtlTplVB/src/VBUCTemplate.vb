@@ -291,13 +291,15 @@ Partial Public Class VBUCTemplate
 
         If fileName = "" Then
             Dialog = New OpenFileDialog()
-            Dialog.ShowDialog()
+            Using Dialog
+                Dialog.ShowDialog()
 
-            If Dialog.FileName = "" Then
-                Return
-            End If
+                If Dialog.FileName = "" Then
+                    Return
+                End If
 
-            fileName = Dialog.FileName
+                fileName = Dialog.FileName
+            End Using
 
         End If
 

@@ -184,12 +184,14 @@ namespace CtlTplCS
 
             if (this.fileName == "")
             {
-                ofd = new OpenFileDialog();
-                if (ofd.ShowDialog() == DialogResult.OK)
+                using (ofd = new OpenFileDialog())
                 {
-                    this.fileName = ofd.FileName;
+                    if (ofd.ShowDialog() == DialogResult.OK)
+                    {
+                        this.fileName = ofd.FileName;
+                    }
+                    else return;
                 }
-                else return;
             }
 
             if (File.Exists(this.fileName))

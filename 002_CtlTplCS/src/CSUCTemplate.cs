@@ -502,9 +502,9 @@ namespace CtlTplCS
         #region OnResize
         protected override void OnResize(EventArgs e)
         {
-            // Without a parent, the size clamp and redraw flag are skipped, and the base resize
-            // handling is skipped too.
-            if (Parent == null) return;
+            // Without a parent, the size clamp and redraw flag are skipped; the base resize
+            // handling still runs.
+            if (Parent == null) { base.OnResize(e); return; }
 
             SuspendLayout();
 

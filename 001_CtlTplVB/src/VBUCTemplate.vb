@@ -406,13 +406,14 @@ Partial Public Class VBUCTemplate
         w = CType(m_Image.Width * m_Scaling, Integer)
         h = CType(m_Image.Height * m_Scaling, Integer)
 
-        ' A side that fits the client area gets 0, so there is no scrolling on that axis. The
-        ' MaxScrollX and MaxScrollY getters then report the client size instead.
+        ' Each side keeps its scaled size even where it fits the client area now, so the scroll
+        ' range still holds after a resize; only the scroll bar flags differ. The MaxScrollX and
+        ' MaxScrollY getters report at least the client size.
         If h > Me.ClientSize.Height Then
             vscroll = h
             Me.VScroll = True
         Else
-            vscroll = 0
+            vscroll = h
             Me.VScroll = False
         End If
 
@@ -420,7 +421,7 @@ Partial Public Class VBUCTemplate
             hscroll = w
             Me.HScroll = True
         Else
-            hscroll = 0
+            hscroll = w
             Me.HScroll = False
         End If
 

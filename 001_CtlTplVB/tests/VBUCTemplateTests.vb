@@ -220,6 +220,11 @@ Public Class VBUCTemplateTests
 
         Assert.Equal(New Size(300, 200), control.Size)
         Assert.Equal({"CanvasRedrawn"}, raised)
+
+        ' A picture that fitted before the control shrank can still be scrolled through.
+        control.Image = Picture(250, 150)
+        control.Size = New Size(200, 100)
+        Assert.Equal(New Size(250, 150), New Size(control.MaxScrollX, control.MaxScrollY))
     End Sub
 
 End Class

@@ -214,8 +214,8 @@ namespace CtlTplCS
         {
             get
             {
-                // Never reports less than the client width, even when the stored value is 0
-                // because no scrolling is needed.
+                // Never reports less than the client width, even when the stored value is
+                // smaller because the image fits or there is none.
                 if ((maxScrollX < ClientSize.Width)) return ClientSize.Width;
                 else return maxScrollX;
             }
@@ -238,8 +238,8 @@ namespace CtlTplCS
         {
             get
             {
-                // Never reports less than the client height, even when the stored value is 0
-                // because no scrolling is needed.
+                // Never reports less than the client height, even when the stored value is
+                // smaller because the image fits or there is none.
                 if ((maxScrollY < ClientSize.Height)) return ClientSize.Height;
                 else return maxScrollY;
             }
@@ -326,6 +326,8 @@ namespace CtlTplCS
             iW = (int)(image.Width * scaling);
             iH = (int)(image.Height * scaling);
             // set the control size to the minimum...
+            // Each side keeps its scaled size even where it fits the client area now, so the
+            // scroll range still holds after a resize; only the scroll bar flags differ.
 
             if (iH > ClientSize.Height)
             {
@@ -334,7 +336,7 @@ namespace CtlTplCS
             }
             else
             {
-                height = 0;
+                height = iH;
                 VScroll = false;
             }
 
@@ -345,7 +347,7 @@ namespace CtlTplCS
             }
             else
             {
-                width = 0;
+                width = iW;
                 HScroll = false;
             }
 
@@ -356,8 +358,8 @@ namespace CtlTplCS
             AutoScroll = false;
             AutoScroll = true;
             AutoScrollMinSize = new Size(width, height);
-            // maxScrollX and maxScrollY become the scrollable extent, or 0 when no scrolling is
-            // needed; the MaxScroll getters then report at least the client size.
+            // maxScrollX and maxScrollY become the scaled image size; the MaxScroll getters report
+            // at least the client size.
             maxScrollX = width;
             maxScrollY = height;
         }

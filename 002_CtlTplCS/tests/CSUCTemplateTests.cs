@@ -253,5 +253,10 @@ public class CSUCTemplateTests : IDisposable
 
         Assert.Equal(new Size(300, 200), control.Size);
         Assert.Equal(new[] { "CanvasRedrawn" }, raised);
+
+        // A picture that fitted before the control shrank can still be scrolled through.
+        control.Image = Picture(250, 150);
+        control.Size = new Size(200, 100);
+        Assert.Equal(new Size(250, 150), new Size(control.MaxScrollX, control.MaxScrollY));
     }
 }

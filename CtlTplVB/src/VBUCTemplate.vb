@@ -41,13 +41,13 @@ Partial Public Class VBUCTemplate
             End Get
         End Property
 
-        Public ReadOnly Property OldIamge() As Image
+        Public ReadOnly Property OldImage() As Image
             Get
                 Return m_OldImage
             End Get
         End Property
 
-        Public ReadOnly Property NewIamge() As Image
+        Public ReadOnly Property NewImage() As Image
             Get
                 Return m_NewImage
             End Get

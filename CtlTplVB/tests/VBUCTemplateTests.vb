@@ -38,8 +38,8 @@ Public Class VBUCTemplateTests
         control.Image = newPicture
 
         Assert.Equal({"ImageChanging", "ImageChanged"}, raised)
-        Assert.Same(newPicture, changed.NewIamge)
-        Assert.Null(changed.OldIamge)
+        Assert.Same(newPicture, changed.NewImage)
+        Assert.Null(changed.OldImage)
         Assert.Equal(New Size(600, 400), control.AutoScrollMinSize)
     End Sub
 

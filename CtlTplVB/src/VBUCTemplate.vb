@@ -255,12 +255,12 @@ Partial Public Class VBUCTemplate
             Dim e As OControlEventArgs
             ' The previous image is not disposed here. Handlers get both the old and the new
             ' image.
-            Dim tmp As Image = m_Image
+            Dim oldImage As Image = m_Image
             ' The scroll position is read before the change and reapplied after CalculateDimensions
             ' has reset the scroll range. It reads negative and is set positive.
             Dim scroll As Point = AutoScrollPosition
 
-            e = New OControlEventArgs(tmp, value, True)
+            e = New OControlEventArgs(oldImage, value, True)
             RaiseEvent ImageChanging(Me, e)
             If e.Cancelled Then
                 Return
@@ -272,7 +272,7 @@ Partial Public Class VBUCTemplate
             CalculateDimensions()
             Invalidate()
 
-            e = New OControlEventArgs(tmp, value, False)
+            e = New OControlEventArgs(oldImage, value, False)
             AutoScrollPosition = New Point(-scroll.X, -scroll.Y)
             RaiseEvent ImageChanged(Me, e)
 

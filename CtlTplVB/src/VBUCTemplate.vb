@@ -14,7 +14,7 @@ Partial Public Class VBUCTemplate
         Private m_Cancel As Boolean = False
         Private m_Cancelled As Boolean = False
         Private m_Location As Point = New Point
-        Private m_Size As Point = New Point
+        Private m_Size As Size = New Size
         Private m_NewImage As Image = Nothing
         Private m_OldImage As Image = Nothing
         Private m_OldValue As Object = Nothing
@@ -210,7 +210,6 @@ Partial Public Class VBUCTemplate
         End Get
         Set(ByVal value As Double)
 
-            Dim bCancel As Boolean = False
             Dim oldScale As Double = m_Scaling
 
             ' The value is clamped to 0.2 to 10, then rounded to 4 places. For example, 12 becomes
@@ -360,7 +359,6 @@ Partial Public Class VBUCTemplate
     ''' </summary>
     Public Function ScrollTranslate(Optional ByVal subject As Object = Nothing) As Rectangle
 
-        Dim rv As Rectangle
         Dim left, top, width, height As Integer
 
         If subject Is Nothing Then
@@ -375,25 +373,21 @@ Partial Public Class VBUCTemplate
             height = subject.Height
         End If
 
-        rv = New Rectangle(left, top, width, height)
-        Return rv
+        Return New Rectangle(left, top, width, height)
 
     End Function
 
     Public Sub CalculateDimensions()
 
         Dim w As Integer = 0
-        Dim vscroll As Integer = 0
-
         Dim h As Integer = 0
-        Dim hscroll As Integer = 0
 
         Me.SuspendLayout()
 
         ' With no image, scrolling is turned off, and m_MaxScrollX and m_MaxScrollY keep their
         ' previous values.
         If m_Image Is Nothing Then
-            Me.AutoScrollMinSize = New Size(0, 0)
+            Me.AutoScrollMinSize = Size.Empty
             Me.HScroll = False
             Me.VScroll = False
             Me.AutoScroll = False
@@ -406,22 +400,15 @@ Partial Public Class VBUCTemplate
         w = CType(m_Image.Width * m_Scaling, Integer)
         h = CType(m_Image.Height * m_Scaling, Integer)
 
-        ' Each side keeps its scaled size even where it fits the client area now, so the scroll
-        ' range still holds after a resize; only the scroll bar flags differ. The MaxScrollX and
-        ' MaxScrollY getters report at least the client size.
         If h > Me.ClientSize.Height Then
-            vscroll = h
             Me.VScroll = True
         Else
-            vscroll = h
             Me.VScroll = False
         End If
 
         If w > Me.ClientSize.Width Then
-            hscroll = w
             Me.HScroll = True
         Else
-            hscroll = w
             Me.HScroll = False
         End If
 
@@ -432,12 +419,15 @@ Partial Public Class VBUCTemplate
         Me.AutoScroll = False
         Me.AutoScroll = True
 
-        Me.AutoScrollMinSize = New Size(hscroll, vscroll)
+        ' Each side keeps its scaled size even where it fits the client area now, so the scroll
+        ' range still holds after a resize. The MaxScrollX and MaxScrollY getters report at least
+        ' the client size.
+        Me.AutoScrollMinSize = New Size(w, h)
 
         ' These fields overwrite any value given to the MaxScrollX or MaxScrollY setters whenever
         ' an image is loaded.
-        m_MaxScrollX = hscroll
-        m_MaxScrollY = vscroll
+        m_MaxScrollX = w
+        m_MaxScrollY = h
 
     End Sub
 

@@ -138,15 +138,15 @@ namespace CtlTplCS
             get { return image; }
             set
             {
-                Image yOld = image;
+                Image oldImage = image;
                 // The scroll position is captured before the image changes and restored after the
                 // recalculation, which resets the scroll range. It reads negative and is set
                 // positive.
-                Point scrl = this.AutoScrollPosition;
+                Point scroll = this.AutoScrollPosition;
 
                 // The Changing event gets the old and new image and may cancel; the Changed event
                 // afterwards is built as not cancellable.
-                OControlEventArgs sc = new OControlEventArgs(yOld, value, true);
+                OControlEventArgs sc = new OControlEventArgs(oldImage, value, true);
                 if (ImageChanging != null) ImageChanging(this, sc);
                 if (sc.Cancelled) return;
 
@@ -156,8 +156,8 @@ namespace CtlTplCS
                 CalculateDimensions();
                 Invalidate();
 
-                sc = new OControlEventArgs(yOld, value, false);
-                this.AutoScrollPosition = new Point(-scrl.X, -scrl.Y);
+                sc = new OControlEventArgs(oldImage, value, false);
+                this.AutoScrollPosition = new Point(-scroll.X, -scroll.Y);
                 if (ImageChanged != null) ImageChanged(this, sc);
 
             }
@@ -265,16 +265,16 @@ namespace CtlTplCS
         /// </summary>
         public Rectangle ScrollTranslate(dynamic subject = null)
         {
-            int iL = 0, iT = 0, iWi = 0, iHt = 0;
+            int left = 0, top = 0, width = 0, height = 0;
 
             // Without a subject the result is the visible area: the current AutoScrollPosition,
             // which WinForms reports as negative or zero, plus the client size.
             if (subject == null)
             {
-                iL = AutoScrollPosition.X;
-                iT = AutoScrollPosition.Y;
-                iWi = ClientSize.Width;
-                iHt = ClientSize.Height;
+                left = AutoScrollPosition.X;
+                top = AutoScrollPosition.Y;
+                width = ClientSize.Width;
+                height = ClientSize.Height;
             }
             else
             {
@@ -282,18 +282,18 @@ namespace CtlTplCS
                 // time; that failure is caught and an empty rectangle is returned.
                 try
                 {
-                    iL = AutoScrollPosition.X + subject.Left;
-                    iT = AutoScrollPosition.Y + subject.Top;
+                    left = AutoScrollPosition.X + subject.Left;
+                    top = AutoScrollPosition.Y + subject.Top;
 
-                    iWi = subject.Width;
-                    iHt = subject.Height;
+                    width = subject.Width;
+                    height = subject.Height;
                 }
                 catch (Exception )
                 {
-                    return new Rectangle(0, 0, 0, 0);
+                    return Rectangle.Empty;
                 }
             }
-            return new Rectangle(iL, iT, iWi, iHt);
+            return new Rectangle(left, top, width, height);
         }
         #endregion
 
@@ -304,9 +304,8 @@ namespace CtlTplCS
         /// </summary>
         public void CalculateDimensions()
         {
-            int width, height;
-            int iW = 0;
-            int iH = 0;
+            int width = 0;
+            int height = 0;
 
             SuspendLayout();
 
@@ -315,7 +314,7 @@ namespace CtlTplCS
             // still balancing SuspendLayout with ResumeLayout.
             if (image == null)
             {
-                AutoScrollMinSize = new Size(0, 0);
+                AutoScrollMinSize = Size.Empty;
                 HScroll = false;
                 VScroll = false;
                 AutoScroll = false;
@@ -323,38 +322,33 @@ namespace CtlTplCS
                 return;
             }
             // caclulate adjusted image for the scale factor
-            iW = (int)(image.Width * scaling);
-            iH = (int)(image.Height * scaling);
+            width = (int)(image.Width * scaling);
+            height = (int)(image.Height * scaling);
             // set the control size to the minimum...
-            // Each side keeps its scaled size even where it fits the client area now, so the
-            // scroll range still holds after a resize; only the scroll bar flags differ.
 
-            if (iH > ClientSize.Height)
+            if (height > ClientSize.Height)
             {
-                height = iH;
                 VScroll = true;
             }
             else
             {
-                height = iH;
                 VScroll = false;
             }
 
-            if (iW > ClientSize.Width)
+            if (width > ClientSize.Width)
             {
-                width = iW;
                 HScroll = true;
             }
             else
             {
-                width = iW;
                 HScroll = false;
             }
 
             ResumeLayout();
 
             // AutoScroll is switched off and on again before AutoScrollMinSize is assigned, so the
-            // scroll range is rebuilt from the new size.
+            // scroll range is rebuilt from the new size. Each side keeps its scaled size even where
+            // it fits the client area now, so the scroll range still holds after a resize.
             AutoScroll = false;
             AutoScroll = true;
             AutoScrollMinSize = new Size(width, height);

@@ -367,34 +367,34 @@ namespace CtlTplCS
 
         public Size BoundDistance(Point pt, Rectangle rc)
         {
-            int iWi = 0;
-            int iHt = 0;
+            int x = 0;
+            int y = 0;
 
 
             // A point exactly on the left or top edge counts as outside at distance 0; a point
             // inside the rectangle also gives 0 on that axis.
             if (pt.X <= rc.Left)
             {
-                iWi = rc.Left - pt.X;
+                x = rc.Left - pt.X;
             }
 
             else if (pt.X > rc.Right)
             {
                 // A point at 120 against a rectangle whose Right is 100 gives a horizontal
                 // distance of 20.
-                iWi = pt.X - rc.Right;
+                x = pt.X - rc.Right;
             }
             if (pt.Y <= rc.Top)
             {
-                iHt = rc.Top - pt.Y;
+                y = rc.Top - pt.Y;
             }
 
             else if (pt.Y > rc.Bottom)
             {
-                iHt = pt.Y - rc.Bottom;
+                y = pt.Y - rc.Bottom;
             }
 
-            return new Size(iWi, iHt);
+            return new Size(x, y);
         }
         #endregion
 

@@ -422,10 +422,8 @@ namespace CtlTplCS
             InScale = true;
             // we are being told to record the Control Sizes and Locations
             // to be stored as portions of the base image.
-            i = 0;
             if (Record)
             {
-                cRatios = null;
                 // One ratio slot per child, filled in the order of Controls; the replay branch
                 // walks the same order, so adding or removing children in between misaligns the
                 // slots.
@@ -438,10 +436,10 @@ namespace CtlTplCS
                     left = c.Left + HorizontalScroll.Value;
                     top = c.Top + VerticalScroll.Value;
 
-                    l = (float)(left - imageRect.Left) / (float)imageRect.Width;
-                    t = (float)(top - imageRect.Top) / (float)imageRect.Height;
-                    w = (float)c.Width / (float)imageRect.Width;
-                    h = (float)c.Height / (float)imageRect.Height;
+                    l = (float)(left - imageRect.Left) / imageRect.Width;
+                    t = (float)(top - imageRect.Top) / imageRect.Height;
+                    w = (float)c.Width / imageRect.Width;
+                    h = (float)c.Height / imageRect.Height;
 
                     // The ratios are fractions, so they are kept in a RectangleF.
                     cRatios[i] = new RectangleF(l, t, w, h);
@@ -461,8 +459,8 @@ namespace CtlTplCS
                 {
                     foreach (Control c in Controls)
                     {
-                        l = (float)imageRect.Left + (float)(imageRect.Width * cRatios[i].Left);
-                        t = (float)imageRect.Top + (float)(imageRect.Height * cRatios[i].Top);
+                        l = imageRect.Left + imageRect.Width * cRatios[i].Left;
+                        t = imageRect.Top + imageRect.Height * cRatios[i].Top;
 
                         w = imageRect.Width * cRatios[i].Width;
                         h = imageRect.Height * cRatios[i].Height;

@@ -543,9 +543,9 @@ namespace CtlTplCS
             Graphics buildG;
             int left = 0;
             int top = 0;
-            int i, j;
-            int iiWi = 0;
-            int iiHt = 0;
+            int canvasWidth, canvasHeight;
+            int scaledWidth = 0;
+            int scaledHeight = 0;
 
             Rectangle rc;
             SolidBrush backBrush;
@@ -563,22 +563,22 @@ namespace CtlTplCS
             }
             backBrush = new SolidBrush(BackColor);
             // caclulate adjusted image for the scale factor
-            iiWi = (int)((float)Image.Width * scaling);
-            iiHt = (int)((float)Image.Height * scaling);
+            scaledWidth = (int)(Image.Width * scaling);
+            scaledHeight = (int)(Image.Height * scaling);
 
-            i = iiWi;
-            j = iiHt;
+            canvasWidth = scaledWidth;
+            canvasHeight = scaledHeight;
 
             // The canvas never gets smaller than the client area, so the OnPaint copy always has
             // enough source pixels when the image is smaller than the view.
-            if (ClientRectangle.Width > i) i = ClientRectangle.Width;
-            if (ClientRectangle.Height > j) j = ClientRectangle.Height;
+            if (ClientRectangle.Width > canvasWidth) canvasWidth = ClientRectangle.Width;
+            if (ClientRectangle.Height > canvasHeight) canvasHeight = ClientRectangle.Height;
 
-            rc = new Rectangle(0, 0, i, j);
+            rc = new Rectangle(0, 0, canvasWidth, canvasHeight);
 
             // A new canvas bitmap replaces paintPic on each full paint; the old one is disposed.
             if (paintPic != null) paintPic.Dispose();
-            paintPic = new Bitmap(i, j, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
+            paintPic = new Bitmap(canvasWidth, canvasHeight, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
             buildG = Graphics.FromImage(paintPic);
             buildG.FillRectangle(backBrush, rc);
             backBrush.Dispose();
@@ -586,12 +586,12 @@ namespace CtlTplCS
             // Centres the scaled image in a canvas at least as large as the client area; with a
             // 400 by 300 client and a 200 by 100 scaled image, left is 200 - 100 = 100 and top is
             // 150 - 50 = 100.
-            left = (i / 2) - (iiWi / 2);
-            top = (j / 2) - (iiHt / 2);
+            left = (canvasWidth / 2) - (scaledWidth / 2);
+            top = (canvasHeight / 2) - (scaledHeight / 2);
 
             // imageRect is only assigned here, so ImageBounds and ScaleControls see the layout of
             // the most recent full paint, not of a scale that has been set but not yet painted.
-            imageRect = new Rectangle(left, top, iiWi, iiHt);
+            imageRect = new Rectangle(left, top, scaledWidth, scaledHeight);
 
 
             buildG.DrawImage(image, imageRect);

@@ -983,8 +983,8 @@ namespace CtlTplCS
 
             mdpix = dg.DpiX;
             mdpiy = dg.DpiY;
-            mdpmx = mdpix / (float)25.4;
-            mdpmy = mdpiy / (float)25.4;
+            mdpmx = mdpix / 25.4f;
+            mdpmy = mdpiy / 25.4f;
 
             dg.Dispose();
 

@@ -17,7 +17,7 @@ namespace CtlTplCS
         private int maxScrollX = 0;
         private int maxScrollY = 0;
         /// <summary>
-        /// internally store teh Scaling Factor for the image;
+        /// internally store the Scaling Factor for the image;
         /// </summary>
         private double scaling = 1.0d;
         private string fileName = "";
@@ -321,7 +321,7 @@ namespace CtlTplCS
                 ResumeLayout();
                 return;
             }
-            // caclulate adjusted image for the scale factor
+            // calculate adjusted image for the scale factor
             width = (int)(image.Width * scaling);
             height = (int)(image.Height * scaling);
             // set the control size to the minimum...
@@ -562,7 +562,7 @@ namespace CtlTplCS
                 buildG.Dispose();
             }
             backBrush = new SolidBrush(BackColor);
-            // caclulate adjusted image for the scale factor
+            // calculate adjusted image for the scale factor
             scaledWidth = (int)(Image.Width * scaling);
             scaledHeight = (int)(Image.Height * scaling);
 
